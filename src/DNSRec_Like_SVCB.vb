@@ -301,7 +301,7 @@ Friend Class DNSRec_Like_SVCB 'Covers types HTTPS (65) and SVCB (64)
 
         ' E.g. a 13-byte target and a port parameter: 2 + 13 + (4 + 2) = 21 bytes.
         Dim len = 2 + rName.Length
-        For Each pv In params
+        For Each pv As KeyValuePair(Of UInt16, Byte()) In params
             len += 4 + pv.Value.Length
         Next
 
@@ -309,7 +309,7 @@ Friend Class DNSRec_Like_SVCB 'Covers types HTTPS (65) and SVCB (64)
         res.SetInt(0, priority)
         rName.CopyBytesTo(res, 2)
         Dim i = 2 + rName.Length
-        For Each pv In params
+        For Each pv As KeyValuePair(Of UInt16, Byte()) In params
             res.SetInt(i, pv.Key)
             res.SetInt(i + 2, pv.Value.Length)
             Array.Copy(pv.Value, 0, res, i + 4, pv.Value.Length)

@@ -548,6 +548,22 @@ Friend Class RangeList(Of T As IComparable(Of T))
 	End Sub
 
 	''' <summary>
+	''' Sorts the ranges and joins each one that overlaps the one before, as Contains needs.
+	''' </summary>
+	Friend Sub SortAndMerge()
+		_List.Sort()
+		Dim merged As New List(Of Range)
+		For Each r In _List
+			If merged.Count > 0 AndAlso r.First.CompareTo(merged(merged.Count - 1).Last) <= 0 Then
+				merged(merged.Count - 1) = Range.Merge(merged(merged.Count - 1), r)
+			Else
+				merged.Add(r)
+			End If
+		Next
+		_List = merged
+	End Sub
+
+	''' <summary>
 	''' Binary search for the first range whose Last is not below value, then test that one range.
 	''' It is correct only while the list is sorted by First with no overlaps. Example: ranges 1-5
 	''' and 10-20, value 12: m=0 has Last 5 &lt; 12, so s=1, and 10-20 holds 12. Value 7 also lands

@@ -200,7 +200,7 @@ Module Module1
         For Each fn In New List(Of String)(My.Computer.FileSystem.GetFiles(AppDataDir, FileIO.SearchOption.SearchTopLevelOnly, "plugin_*"))
             ' GetFiles returns full paths; keeping just the name lets it be joined to both the
             ' data folder and the backup folder.
-            fn = fn.Substring(fn.LastIndexOf("\") + 1)
+            fn = IO.Path.GetFileName(fn)
             ' The "plugin_*" pattern also matches plugin_state.xml, which was moved above; only
             ' .config files are taken here.
             If fn.EndsWith(".config") Then

@@ -48,9 +48,9 @@ Class PlugInConfig
         ' Base plug-ins carry no AskDNS settings, in JSON or in XML.
         If ClassID.PIType <> PlugInType.Base Then
             m.MapEnum("AskDNS", AskDNS, AskDnsMap)
-            m.MapObject("AskDNSWhen", AskDNSWhen,
+            m.MapObject(Of AskDNSRules.Rule_RuleList)("AskDNSWhen", AskDNSWhen,
                         Function(rl) rl.Serialize,
-                        Function(o) Rule_Base.DeSerialize(o),
+                        Function(o) AskDNSRules.Rule_Base.DeSerialize(o),
                         Function(rl) rl Is Nothing OrElse rl.SubRules.Count = 0,
                         Function() Nothing)
         End If
@@ -149,7 +149,7 @@ Class PlugInConfig
 
 
                 If JHXML.HasChildElement(elem, "AskDNSWhen") Then _
-                    AskDNSWhen = Rule_Base.LoadRule(elem("AskDNSWhen"))
+                    AskDNSWhen = AskDNSRules.Rule_Base.LoadRule(elem("AskDNSWhen"))
             End If
         End If
 
@@ -261,10 +261,10 @@ Class PlugInConfig
             ' PTR queries.
             RL1 = New AskDNSRules.Rule_RuleList
             RL1.MatchAll = False
-            r = AskDNSRules.CreateNew(AskDNSRules.AskDNSRuleType.qNameIs)
+            r = AskDNSRules.CreateNew(AskDNSRuleType.qNameIs)
             DirectCast(r, AskDNSRules.Rule_DomName).Domain = d
             RL1.SubRules.Add(r)
-            r = AskDNSRules.CreateNew(AskDNSRules.AskDNSRuleType.qNameIs)
+            r = AskDNSRules.CreateNew(AskDNSRuleType.qNameIs)
             DirectCast(r, AskDNSRules.Rule_DomName).Domain = DomName.Parse("*", True) & d
             RL1.SubRules.Add(r)
             If ClassID.PIType = PlugInType.GetHost Then

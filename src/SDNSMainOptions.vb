@@ -996,7 +996,7 @@ Friend Class SDNSMainOptions
                         zk.Secret = DeScramble(s)
                     End If
 
-                    zk.AllowUpdate = JHXML.GetAttrInt(prellm, "AllowUpdate", TSIGKeyUpdate.UpdateType.ForAddsOrUpdates)
+                    zk.AllowUpdate = JHXML.GetAttrInt(prellm, "AllowUpdate", TSIGKeyUpdate.UpdateType.Any)
                     If zk.AllowUpdate <> TSIGKeyUpdate.UpdateType.Any Then
                         For Each prellm2 As Xml.XmlElement In JHXML.GetChildElementsByName(prellm, "Domain")
                             zk.Domains.Add(DomName.Parse(prellm2.InnerText, True))

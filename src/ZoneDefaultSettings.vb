@@ -40,7 +40,7 @@ Class ZoneDefaultSettings
     Return New DNSRec_SOA(name, Me.DefaultTTL, AppOptions.ServerName, Me.SOAEmail, New ZoneSerial(nowdt.Year * 1000000 + nowdt.Month * 10000 + nowdt.Day * 100 + 1), Me.SOARefresh, Me.SOARetry, Me.SOAExpire, Me.SOAMinimum, "")
   End Function
   Friend Sub SaveToDB()
-    UpdateSetting("zonedefaults", JhJson.Serialize(Of ZoneDefaultSettings)(Me))
+    MyDatabase.UpdateSetting("zonedefaults", JhJson.Serialize(Of ZoneDefaultSettings)(Me))
   End Sub
   Friend Shared Function Load_RETRO() As ZoneDefaultSettings
     Dim Doc As New XmlDocument

@@ -29,7 +29,7 @@ Class ZoneGroups
     Next
   End Function
   Friend Sub SaveToDB()
-    UpdateSetting("zonegroups", Serialize())
+    MyDatabase.UpdateSetting("zonegroups", Serialize())
   End Sub
   Friend Shared Function Load_RETRO() As ZoneGroups
     ' The separate group file is used when it exists. Only when it is absent are groups read from
