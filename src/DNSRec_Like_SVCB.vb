@@ -306,12 +306,12 @@ Friend Class DNSRec_Like_SVCB 'Covers types HTTPS (65) and SVCB (64)
         Next
 
         Dim res(len - 1) As Byte
-        res.SetInt(0, priority)
+        res.SetInt(0, CUShort(priority))
         rName.CopyBytesTo(res, 2)
         Dim i = 2 + rName.Length
         For Each pv As KeyValuePair(Of UInt16, Byte()) In params
             res.SetInt(i, pv.Key)
-            res.SetInt(i + 2, pv.Value.Length)
+            res.SetInt(i + 2, CUShort(pv.Value.Length))
             Array.Copy(pv.Value, 0, res, i + 4, pv.Value.Length)
             i += 4 + pv.Value.Length
         Next
