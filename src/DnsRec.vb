@@ -467,7 +467,7 @@ Friend Class DNSRec_NSEC3
                 v = (buf(bi) << (bo - 3)) And 31
                 bi += 1
                 If bi < buf.Length Then
-                    v += buf(bi) >> (11 - bo) And 7
+                    v += buf(bi) >> (11 - bo) And 15
                 End If
             End If
             sb.Append(Base32Chars(v))

@@ -517,7 +517,6 @@ Friend Structure DomName
 
         GetBytes = New Byte(ll) {}
         Array.Copy(OBytes, OffSet, GetBytes, 0, ll)
-        GetBytes(ll) = 0
     End Function
 
     ''' <summary>

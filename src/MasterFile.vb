@@ -310,6 +310,13 @@ Friend Class MasterFile
           MFLPos = MFLStr.Length
           Return True
         End If
+        ' So does a bare key followed by a blank, as DataToMF writes one before further keys.
+        If cntr > 0 AndAlso (c = " "c OrElse c = ControlChars.Tab) Then
+          kv = New KeyValuePair(Of String, String)(MFLStr.Substring(MFLPos, cntr).ToLower(), "")
+          MFLPos += cntr
+          MovePosToNextPart()
+          Return True
+        End If
         If cntr > 0 AndAlso c = "="c Then
           'It's a kv separator
           Dim k As String = MFLStr.Substring(MFLPos, cntr).ToLower()
@@ -320,7 +327,7 @@ Friend Class MasterFile
           Return True
         End If
         ' Any other character returns False and leaves the position unchanged.
-        If (c < "a"c OrElse c > "z") AndAlso (c < "A"c OrElse c > "Z") AndAlso (c < "0"c OrElse c > "9"c) AndAlso c <> "="c Then
+        If (c < "a"c OrElse c > "z") AndAlso (c < "A"c OrElse c > "Z") AndAlso (c < "0"c OrElse c > "9"c) AndAlso c <> "="c AndAlso c <> "-"c Then
           Return False
         End If
         cntr += 1

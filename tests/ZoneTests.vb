@@ -1,0 +1,114 @@
+Public Class ZoneTests
+    Private Class BlobRecord
+        Friend Name As DomName, Type As DNSUtil.DNSRecType, TTL As Integer, Data As Byte(), Comments As String
+    
+    ''' <summary>
+    ''' Each record of the sample zones, written back as master-file text and as RFC 3597 generic
+    ''' data after the zone's SOA, parses to the same record.
+    ''' </summary>
+    <Fact>
+    Public Sub EveryRecordReadsBackFromItsTextAndFromGenericData()
+        For Each zone In {"example.com", "2.0.192.in-addr.arpa"}
+            Dim zoneName = DomName.Parse(zone)
+            Dim recs = MasterFile.Parse(IO.File.ReadAllText(IO.Path.Combine(SampleFolder, "ZoneFiles", zone & ".zone")), zoneName).ToList()
+            Dim soa = recs.Single(Function(r) r.Type = DNSUtil.DNSRecType.SOA)
+            Dim soaLine = zone & ". 3600 IN SOA " & soa.DataToMF() & vbLf
+            For Each r In recs
+                Dim head = r.Name.ToString(False) & ". " & r.TTL & " IN " & DNSUtil.RecTypeName(r.Type) & " "
+                Dim data = r.GetDataCanonical()
+                For Each line In {head & r.DataToMF(), head & "\# " & data.Length & " " & data.ToHex()}
+                    Dim back = MasterFile.Parse(If(r Is soa, "", soaLine) & line, zoneName).Where(Function(b) b.Name = r.Name AndAlso b.Type = r.Type)
+                    Assert.True(back.Count() = 1, line)
+                    Assert.Equal(data, back.Single().GetDataCanonical())
+                    Assert.Equal(r.DataToMF(), back.Single().DataToMF())
+                Next
+            Next
+        Next
+    End Sub
+End Class
+
+    Private Shared Function ReadVZInt(rdr As DNSPacketReader) As Long
+        Dim v As Long, shift As Integer, b As Byte
+        Do
+            b = rdr.ReadByte()
+            v = v Or (CLng(b And 127) << shift)
+            shift += 7
+        Loop While b >= 128
+        Return v
+    End Function
+
+    ''' <summary>
+    ''' Reads a recorddata blob as modInternalDnsRecordsSerilization writes it. The packer
+    ''' compresses owner names and the names in SOA, MINFO, MX and the NS-like types; those are
+    ''' expanded here, so Data is the record's uncompressed data.
+    ''' </summary>
+    Private Shared Function DecodeBlob(blob As Byte()) As List(Of BlobRecord)
+        Dim rdr As New DNSPacketReader(blob, blob.Length, 0), res As New List(Of BlobRecord)
+        While rdr.Remaining > 0
+            Dim r As New BlobRecord
+            Assert.True(rdr.TryReadDomain(r.Name, True))
+            r.Type = CType(ReadVZInt(rdr), DNSUtil.DNSRecType)
+            r.TTL = CInt(ReadVZInt(rdr))
+            Dim rdEnd = rdr.ReadUInt16() + rdr.CurPos
+            Dim data As New List(Of Byte), names = 0
+            Select Case r.Type
+                Case DNSUtil.DNSRecType.SOA, DNSUtil.DNSRecType.MINFO : names = 2
+                Case DNSUtil.DNSRecType.MX : data.AddRange(rdr.ReadBytes(2)) : names = 1
+                Case DNSUtil.DNSRecType.NS, DNSUtil.DNSRecType.MD, DNSUtil.DNSRecType.MF, DNSUtil.DNSRecType.CNAME,
+                     DNSUtil.DNSRecType.MB, DNSUtil.DNSRecType.MG, DNSUtil.DNSRecType.MR, DNSUtil.DNSRecType.PTR : names = 1
+            End Select
+            For i = 1 To names
+                Dim n As DomName
+                Assert.True(rdr.TryReadDomain(n, True))
+                data.AddRange(n.GetBytes())
+            Next
+            data.AddRange(rdr.ReadBytes(rdEnd - rdr.CurPos))
+            r.Data = data.ToArray()
+            r.Comments = Text.Encoding.UTF8.GetString(rdr.ReadBytes(CInt(ReadVZInt(rdr))))
+            res.Add(r)
+        End While
+        Return res
+    End Function
+
+    <Fact>
+    Public Sub EveryRecordOfTheZoneFilesIsInTheDatabase()
+        Dim dir = UpgradedSample()
+        For Each z In {New With {.Name = "example.com", .Serial = 2024011501L, .Count = 57},
+                       New With {.Name = "2.0.192.in-addr.arpa", .Serial = 2024011502L, .Count = 7}}
+            Dim row = Query(dir, "SELECT serial, recorddata FROM zonerecords JOIN zone ON zone.id = zoneid WHERE name = '" & z.Name & "'").Single()
+            Assert.Equal(z.Serial, CLng(row(0)))
+            Dim stored = DecodeBlob(DirectCast(row(1), Byte()))
+            Dim inFile = MasterFile.Parse(IO.File.ReadAllText(IO.Path.Combine(SampleFolder, "ZoneFiles", z.Name & ".zone")), DomName.Parse(z.Name)).ToList()
+            Assert.Equal(z.Count, inFile.Count)
+            Assert.Equal(inFile.Count, stored.Count)
+            For Each r In inFile
+                Assert.Single(stored, Function(s) s.Name = r.Name AndAlso s.Type = r.Type AndAlso s.TTL = r.TTL AndAlso
+                                                  s.Data.SequenceEqual(r.GetDataCanonical()) AndAlso s.Comments = r.Comments)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Each record of the sample zones, written back as master-file text and as RFC 3597 generic
+    ''' data after the zone's SOA, parses to the same record.
+    ''' </summary>
+    <Fact>
+    Public Sub EveryRecordReadsBackFromItsTextAndFromGenericData()
+        For Each zone In {"example.com", "2.0.192.in-addr.arpa"}
+            Dim zoneName = DomName.Parse(zone)
+            Dim recs = MasterFile.Parse(IO.File.ReadAllText(IO.Path.Combine(SampleFolder, "ZoneFiles", zone & ".zone")), zoneName).ToList()
+            Dim soa = recs.Single(Function(r) r.Type = DNSUtil.DNSRecType.SOA)
+            Dim soaLine = zone & ". 3600 IN SOA " & soa.DataToMF() & vbLf
+            For Each r In recs
+                Dim head = r.Name.ToString(False) & ". " & r.TTL & " IN " & DNSUtil.RecTypeName(r.Type) & " "
+                Dim data = r.GetDataCanonical()
+                For Each line In {head & r.DataToMF(), head & "\# " & data.Length & " " & data.ToHex()}
+                    Dim back = MasterFile.Parse(If(r Is soa, "", soaLine) & line, zoneName).Where(Function(b) b.Name = r.Name AndAlso b.Type = r.Type)
+                    Assert.True(back.Count() = 1, line)
+                    Assert.Equal(data, back.Single().GetDataCanonical())
+                    Assert.Equal(r.DataToMF(), back.Single().DataToMF())
+                Next
+            Next
+        Next
+    End Sub
+End Class
