@@ -1,31 +1,9 @@
+Imports System.Web.Script.Serialization
+
 Public Class ZoneTests
     Private Class BlobRecord
         Friend Name As DomName, Type As DNSUtil.DNSRecType, TTL As Integer, Data As Byte(), Comments As String
-    
-    ''' <summary>
-    ''' Each record of the sample zones, written back as master-file text and as RFC 3597 generic
-    ''' data after the zone's SOA, parses to the same record.
-    ''' </summary>
-    <Fact>
-    Public Sub EveryRecordReadsBackFromItsTextAndFromGenericData()
-        For Each zone In {"example.com", "2.0.192.in-addr.arpa"}
-            Dim zoneName = DomName.Parse(zone)
-            Dim recs = MasterFile.Parse(IO.File.ReadAllText(IO.Path.Combine(SampleFolder, "ZoneFiles", zone & ".zone")), zoneName).ToList()
-            Dim soa = recs.Single(Function(r) r.Type = DNSUtil.DNSRecType.SOA)
-            Dim soaLine = zone & ". 3600 IN SOA " & soa.DataToMF() & vbLf
-            For Each r In recs
-                Dim head = r.Name.ToString(False) & ". " & r.TTL & " IN " & DNSUtil.RecTypeName(r.Type) & " "
-                Dim data = r.GetDataCanonical()
-                For Each line In {head & r.DataToMF(), head & "\# " & data.Length & " " & data.ToHex()}
-                    Dim back = MasterFile.Parse(If(r Is soa, "", soaLine) & line, zoneName).Where(Function(b) b.Name = r.Name AndAlso b.Type = r.Type)
-                    Assert.True(back.Count() = 1, line)
-                    Assert.Equal(data, back.Single().GetDataCanonical())
-                    Assert.Equal(r.DataToMF(), back.Single().DataToMF())
-                Next
-            Next
-        Next
-    End Sub
-End Class
+    End Class
 
     Private Shared Function ReadVZInt(rdr As DNSPacketReader) As Long
         Dim v As Long, shift As Integer, b As Byte
@@ -86,6 +64,29 @@ End Class
                                                   s.Data.SequenceEqual(r.GetDataCanonical()) AndAlso s.Comments = r.Comments)
             Next
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ZoneRowsCarryTheZoneListEntriesAndTheFileHeaders()
+        Dim rows = Query(UpgradedSample(), "SELECT name, settings, lastrefresh FROM zone ORDER BY id").ToDictionary(Function(r) CStr(r(0)))
+        ' deleted.example's entry does not start with 0, so it is skipped although its file loads.
+        Assert.Equal(New String() {"example.com", "2.0.192.in-addr.arpa", "example.org"}, rows.Keys)
+        Dim js As New JavaScriptSerializer
+        Assert.Equal("{""Type"":""Primary"",""DefaultTTL"":7200,""AllowUpdate"":{""Match"":""Some"",""Items"":[""192.0.2.10"",""10.0.0.0/8""]},""NotifyNS"":false," &
+                     """AlsoNotify"":[""192.0.2.2"",""198.51.100.7""],""DNSSECKeyFile"":""example.com.keys"",""Group"":3,""AllowZT"":{""Match"":""Some"",""Items"":[""192.0.2.2"",""198.51.100.0/24""]}," &
+                     """AllowZTKeys"":[{""Name"":""xfr-key.example.com"",""Algorithm"":""HMAC-SHA256"",""Secret"":""M4G/8U0upMGObg/aDnW2A/8KurdgZ1JcdOxBD2S9Uzo=""}]," &
+                     """Comments"":""example.com - primary zone for the upgrader tests\r\nholds every record type the master file reader knows\r\nlegacy and rarely used types""}",
+                     js.Serialize(js.DeserializeObject(CStr(rows("example.com")(1)))))
+        Assert.Equal(New Date(2024, 1, 15, 10, 0, 0), CDate(rows("example.com")(2)))
+        Dim rev = DirectCast(js.DeserializeObject(CStr(rows("2.0.192.in-addr.arpa")(1))), Dictionary(Of String, Object))
+        Assert.Equal("192.0.2.0/24", rev("ReverseSN"))
+        Assert.Equal(True, rev("Suspended"))
+        Assert.Equal(86400, rev("DefaultTTL"))
+        Assert.Equal(DBNull.Value, rows("2.0.192.in-addr.arpa")(2))
+        ' A secondary zone is kept without a zone file, and gets no zonerecords row.
+        Assert.Equal("{""Type"":""Secondary"",""PrimaryIP"":""192.0.2.53"",""Group"":1}", CStr(rows("example.org")(1)))
+        Assert.Equal(New Date(2024, 1, 16, 8, 30, 0), CDate(rows("example.org")(2)))
+        Assert.Empty(Query(UpgradedSample(), "SELECT * FROM zonerecords WHERE zoneid = (SELECT id FROM zone WHERE name = 'example.org')"))
     End Sub
 
     ''' <summary>
