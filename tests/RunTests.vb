@@ -33,6 +33,8 @@ Public Class RunTests
         Dim dir = CopySample()
         Dim before = Listing(dir)
         Assert.Contains("ERROR: Too many arguments.", RunMain(dir, dir))
+        ' Without an argument the default folder is used; it does not exist on a test machine.
+        Assert.Contains("ERROR: Application data folder (" & Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\", RunMain())
         Assert.Contains("ERROR: Application data folder (" & dir & "-missing) does not exist.", RunMain(dir & "-missing"))
         IO.File.WriteAllText(IO.Path.Combine(dir, "sdnsplus.db"), "")
         Assert.Contains("ERROR: Simple DNS Plus v. 6+ database file (" & dir & "\sdnsplus.db) already exists.", RunMain(dir))
