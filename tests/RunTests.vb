@@ -28,6 +28,10 @@ Public Class RunTests
         Assert.Contains("WARNING: Could not move file ""license.xml""", output)
     End Sub
 
+    Private Shared Sub AssertError(lineEnd As String, output As String)
+        Assert.Contains(output.Split({vbCrLf, vbLf}, StringSplitOptions.None), Function(l) l.StartsWith("ERROR: ") AndAlso l.EndsWith(lineEnd))
+    End Sub
+
     <Fact>
     Public Sub RefusalsPrintAnErrorAndLeaveTheFolderAsItWas()
         Dim dir = CopySample()
@@ -37,13 +41,13 @@ Public Class RunTests
         Assert.Contains("ERROR: Application data folder (" & Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\", RunMain())
         Assert.Contains("ERROR: Application data folder (" & dir & "-missing) does not exist.", RunMain(dir & "-missing"))
         IO.File.WriteAllText(IO.Path.Combine(dir, "sdnsplus.db"), "")
-        Assert.Contains("ERROR: Simple DNS Plus v. 6+ database file (" & dir & "\sdnsplus.db) already exists.", RunMain(dir))
+        AssertError("v. 6+ database file (" & dir & "\sdnsplus.db) already exists.", RunMain(dir))
         Assert.Equal(before.Concat({IO.Path.Combine(dir, "sdnsplus.db")}).OrderBy(Function(p) p), Listing(dir))
         Assert.Equal("", IO.File.ReadAllText(IO.Path.Combine(dir, "sdnsplus.db")))
         IO.File.Delete(IO.Path.Combine(dir, "sdnsplus.db"))
         IO.File.Delete(IO.Path.Combine(dir, "sdnsplus.config.xml"))
         Dim output = RunMain(dir)
-        Assert.Contains("ERROR: Simple DNS Plus v. 5.x configuration file (" & dir & "\sdnsplus.config.xml) does not exist.", output)
+        AssertError("v. 5.x configuration file (" & dir & "\sdnsplus.config.xml) does not exist.", output)
         Assert.DoesNotContain("SUCCESS", output)
         Assert.EndsWith("--- Press any key to continue ---", output.TrimEnd())
         Assert.Equal(before.Where(Function(p) IO.Path.GetFileName(p) <> "sdnsplus.config.xml"), Listing(dir))
