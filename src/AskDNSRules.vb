@@ -548,7 +548,7 @@ Friend Class AskDNSRules
 
     ''' <summary>
     ''' Gives strings like "I;09:00:00;17:00:00;1111100;A" (09:00 to 17:00, Mon to Fri, any date) or
-    ''' "A;1111111;A". Time bounds use the invariant culture, so the text does not depend on locale.
+    ''' "A;1111111;A". Times and dates use the invariant culture, so the text does not depend on locale.
     ''' </summary>
     Friend Function SaveConfig() As String
       Dim pfx As String = If(Me.TimeAny, "A", "I")
@@ -561,8 +561,8 @@ Friend Class AskDNSRules
       For d = 0 To 6 : pfx &= If(Me.Days(d), "1", "0") : Next
       pfx &= ";" & If(Me.DateAny, "A", "I")
       If Not Me.DateAny Then pfx &= ";" _
-        & Me.DateFrom.ToString("yyyy-MM-dd") _
-        & ";" & Me.DateTo.ToString("yyyy-MM-dd")
+        & Me.DateFrom.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) _
+        & ";" & Me.DateTo.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture)
       Return pfx
     End Function
 

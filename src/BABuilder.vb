@@ -151,7 +151,7 @@ Friend Class BABuilder
   Sub EnsureCapacity(MinSize As Integer)
     If BA.Length >= MinSize Then Return
 
-    Dim NewSize As Integer = BA.Length * 2
+    Dim NewSize As Integer = Math.Max(BA.Length, 1) * 2
 
     While NewSize < MinSize
       NewSize *= 2

@@ -96,9 +96,14 @@ Friend Class DNSRec_CERT
         If Not DnsSec.AlgoTryParse(tmp, algorithm) Then Return Nothing
 
         If Not MFL.TryGetPart(tmp) Then Return Nothing
+        ' The certificate may be split over several parts, which are joined before decoding.
         ' Invalid Base64 throws, and that is turned into Nothing here.
+        Dim tmp64 As String = tmp
+        While MFL.TryGetPart(tmp)
+            tmp64 &= tmp
+        End While
         Try
-            cert = Convert.FromBase64String(tmp)
+            cert = Convert.FromBase64String(tmp64)
         Catch
             Return Nothing
         End Try

@@ -60,7 +60,7 @@ Friend Class DNSRec_Like_SVCB 'Covers types HTTPS (65) and SVCB (64)
         If rdr.Remaining < 2 + 1 Then Return Nothing 'need at least SvcPriority and TargetName
         rdr.Skip(2) 'priority
 
-        If Not rdr.TrySkipDomain() Then Stop
+        If Not rdr.TrySkipDomain() Then Return Nothing
 
         'param keys must be in increasing order (lexicographically, but numerically translates to the same here)
         Dim prevKey As Integer = -1
@@ -120,6 +120,8 @@ Friend Class DNSRec_Like_SVCB 'Covers types HTTPS (65) and SVCB (64)
 
         Select Case key
             Case 0 'mandatory
+                ' Keys are 16-bit, so the length must be even.
+                If value.Length Mod 2 <> 0 Then Return "*Invalid*"
                 While pos < value.Length
                     res &= If(res.Length > 0, sep, "") & ParamKeyName(value.GetUInt16(pos))
                     pos += 2

@@ -42,7 +42,7 @@ Friend Class DNSRec_Unknown
             Case DNSUtil.DNSRecType.SIG
                 ' 4.1.4. SIG RDATA format
 
-                'As such, the header is a uniform 9 bytes:
+                'As such, the header is a uniform 18 bytes:
 
                 '    MSB                                             LSB
                 '  |   1 1 1 1 1 1 1 1 1 1 2 2 2 2 2 2 2 2 2 2 3 3 3 3 3 3 3 3 3 3 |
@@ -70,16 +70,16 @@ Friend Class DNSRec_Unknown
                 '  /                                                               /
                 '  +---------------+---------------+---------------+---------------+
 
-                If rdr.Remaining < 9 + 1 Then Return Nothing 'Need HEADER + at least 1 for signer's name
-                Dim hdr = rdr.ReadBytes(9)
+                If rdr.Remaining < 18 + 1 Then Return Nothing 'Need HEADER + at least 1 for signer's name
+                Dim hdr = rdr.ReadBytes(18)
                 Dim signers_name As DomName
                 If Not rdr.TryReadDomain(signers_name, False) Then Return Nothing
                 Dim signat_len = rdr.Remaining()
                 If signat_len < 0 Then Return Nothing
-                Dim buf = New Byte(0 + 9 + signers_name.Length + signat_len - 1) {}
-                Array.Copy(hdr, buf, 9)
-                signers_name.CopyBytesTo(buf, 0 + 9)
-                rdr.ReadBytesTo(buf, 9 + signers_name.Length, signat_len) 'Rest is the signature
+                Dim buf = New Byte(0 + 18 + signers_name.Length + signat_len - 1) {}
+                Array.Copy(hdr, buf, 18)
+                signers_name.CopyBytesTo(buf, 0 + 18)
+                rdr.ReadBytesTo(buf, 18 + signers_name.Length, signat_len) 'Rest is the signature
 
                 Return New DNSRec_Unknown(name, DNSUtil.DNSRecType.SIG, ttl, New ByteString(buf), comments)
             Case DNSUtil.DNSRecType.NXT

@@ -24,8 +24,8 @@ Friend Class DNSRec_like_TXT
 		Dim bData As Byte() = System.Text.Encoding.ASCII.GetBytes(x)
 		' Text is cut into 255-byte pieces, each with its own length byte, so piece i starts at i
 		' * 256. For example, 600 characters give (600 + 254) \ 255 = 3 pieces of 255, 255 and 90
-		' bytes, 603 bytes in all.
-		Dim iSplitCount As Integer = (bData.Length + 254) \ 255
+		' bytes, 603 bytes in all. Empty text still gives one empty piece.
+		Dim iSplitCount As Integer = Math.Max((bData.Length + 254) \ 255, 1)
 		Dim bRet(0 To bData.Length + iSplitCount - 1) As Byte
 		For i As Integer = 0 To iSplitCount - 1
 			Dim l As Integer = Math.Min(bData.Length - (i * 255), 255)

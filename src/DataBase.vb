@@ -82,31 +82,37 @@ Friend Class MyDatabase
             dbc.Parameters.AddWithValue("@p" & CStr(i + 1), params(i))
         Next
         dbr = dbc.ExecuteReader()
-        While dbr.Read
-            procItem(dbr)
-        End While
-        dbr.Close()
+        Try
+            While dbr.Read
+                procItem(dbr)
+            End While
+        Finally
+            dbr.Close()
+        End Try
     End Sub
 
     ''' <summary>
     ''' Clears the current flag on every earlier version of the zone, so only the new row is
     ''' current. Reusing a serial already saved for this zone breaks the (zoneid, serial) primary
-    ''' key and makes the insert throw.
+    ''' key and makes the insert throw; the transaction then undoes the update.
     ''' </summary>
     Public Shared Sub SaveZoneRecords(DbID As Int32, Serial As ZoneSerial, RecsData As Byte(), saveNote As String)
         Dim dateTimeUtcNow = Date.UtcNow
-        Dim dbc As SQLiteCommand = DbConn.CreateCommand
-        dbc.CommandText = "SELECT count(*) FROM zonerecords WHERE zoneid=" & DbID
-        Dim c As Int32 = CInt(dbc.ExecuteScalar())
-        dbc.CommandText = "UPDATE zonerecords SET current=0 WHERE zoneid=" & DbID
-        dbc.ExecuteNonQuery()
-        dbc.CommandText = "INSERT INTO zonerecords (zoneid,serial,timestamp,savenote,recorddata,current) VALUES (@p1,@p2,@p3,@p4,@p5,1);"
-        dbc.Parameters.AddWithValue("@p1", DbID)
-        dbc.Parameters.AddWithValue("@p2", Serial.val)
-        dbc.Parameters.AddWithValue("@p3", dateTimeUtcNow.SQLiteFormat())
-        dbc.Parameters.AddWithValue("@p4", saveNote)
-        dbc.Parameters.AddWithValue("@p5", RecsData)
-        dbc.ExecuteNonQuery()
+        Using dbTrans = BeginTransaction()
+            Dim dbc As SQLiteCommand = DbConn.CreateCommand
+            dbc.CommandText = "SELECT count(*) FROM zonerecords WHERE zoneid=" & DbID
+            Dim c As Int32 = CInt(dbc.ExecuteScalar())
+            dbc.CommandText = "UPDATE zonerecords SET current=0 WHERE zoneid=" & DbID
+            dbc.ExecuteNonQuery()
+            dbc.CommandText = "INSERT INTO zonerecords (zoneid,serial,timestamp,savenote,recorddata,current) VALUES (@p1,@p2,@p3,@p4,@p5,1);"
+            dbc.Parameters.AddWithValue("@p1", DbID)
+            dbc.Parameters.AddWithValue("@p2", Serial.val)
+            dbc.Parameters.AddWithValue("@p3", dateTimeUtcNow.SQLiteFormat())
+            dbc.Parameters.AddWithValue("@p4", saveNote)
+            dbc.Parameters.AddWithValue("@p5", RecsData)
+            dbc.ExecuteNonQuery()
+            dbTrans.Commit()
+        End Using
     End Sub
 
     Friend Shared Function LoadZones_RETRO() As Boolean
@@ -219,8 +225,8 @@ Friend Class MyDatabase
             dbTrans.Commit()
         Finally
             If dbTrans IsNot Nothing Then dbTrans.Dispose()
+            fs.Close()
         End Try
-        fs.Close()
         Return True
     End Function
 

@@ -492,6 +492,8 @@ Friend Class DNSRec_NSEC3
         For i = 0 To s.Length() - 1
             bi = k >> 3
             bo = k And 7
+            ' A length of 1, 3 or 6 more than a multiple of 8 is no base32 length and runs past rv.
+            If bi >= rv.Length Then Return False
             c = AscW(s(i))
             ' Digits and the letters a to v, in either case, map to 0 to 31. Any other character,
             ' padding included, fails the parse.

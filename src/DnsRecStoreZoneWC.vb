@@ -51,11 +51,11 @@ Friend Class DnsRecStoreZoneWC
     ''' <returns>True, if rec was added.</returns>
     Public Function Add(rec As DNSRecord, Optional CheckConflicts As Boolean = False) As Boolean
         Dim curNode As Node
+        ' An SOA is accepted only at the zone apex. It is refused before its name gets a node.
+        If CheckConflicts AndAlso rec.Type = DNSUtil.DNSRecType.SOA AndAlso rec.Name <> ZoneName Then Return False
         curNode = GetOrCreateNode(rec.Name)
         ' Without CheckConflicts every record is stored, even an exact duplicate.
         If CheckConflicts Then
-            ' An SOA is accepted only at the zone apex.
-            If rec.Type = DNSUtil.DNSRecType.SOA AndAlso rec.Name <> ZoneName Then Return False
             If curNode.Count > 0 Then
                 ' A CNAME may share its name only with RRSIG and NSEC records.
                 If rec.Type = DNSUtil.DNSRecType.CNAME Then
@@ -356,7 +356,7 @@ Friend Class DnsRecStoreZoneWC
                 First = New RecNode() With {.Value = rec, .Next = First}
             Else
                 Dim lp = First
-                Do While lp.Next IsNot Nothing AndAlso rec.Type <= lp.Next.Value.Type
+                Do While lp.Next IsNot Nothing AndAlso lp.Next.Value.Type <= rec.Type
                     lp = lp.Next
                 Loop
                 lp.Next = New RecNode() With {.Value = rec, .Next = lp.Next}
@@ -368,7 +368,7 @@ Friend Class DnsRecStoreZoneWC
         End Sub
 
 #Region "IEnumerable"
-        ''' <remarks>rectypes may be interleaved</remarks>
+        ''' <remarks>Add keeps the records of a type together, so each type gives one set.</remarks>
         Public Iterator Function RRSets() As IEnumerable(Of DNSRRSet)
             Dim res As DNSRRSet = Nothing
             Dim RecNode = First

@@ -748,7 +748,7 @@ Friend Structure DomName
     ''' This is not canonical DNS order; see CompareCanonical.
     ''' </summary>
     Friend Function CompareTo(other As DomName) As Integer Implements IComparable(Of DomName).CompareTo
-        If OBytes Is other.OBytes Then Return -OffSet.CompareTo(other.OffSet)
+        If OBytes Is other.OBytes AndAlso OffSet = other.OffSet Then Return 0
         Dim p1 As Integer = OffSet
         Dim p2 As Integer = other.OffSet
         Dim l1, l2, diff As Integer

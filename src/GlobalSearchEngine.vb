@@ -312,7 +312,7 @@ Class IPACL
 			If cs = "!" Then State = StateEnum.None
 			Dim ipsn As IPRange
 			If IPRange.TryParse(cs, ipsn) Then
-				Items.Add(ipsn)
+				Add(ipsn)
 			End If
 		End While
 	End Sub
@@ -349,23 +349,24 @@ Class IPACL
 	Friend Shared Function FromXML(elem As Xml.XmlElement) As IPACL
 		Dim l As New IPACL
 		If elem Is Nothing Then Return l
-		Try
-			For Each c In elem.ChildNodes
-				If TypeOf c Is Xml.XmlElement Then
-					Dim e = DirectCast(c, Xml.XmlElement)
+		For Each c In elem.ChildNodes
+			If TypeOf c Is Xml.XmlElement Then
+				Dim e = DirectCast(c, Xml.XmlElement)
+				' An entry whose address does not parse is skipped.
+				Try
 					Select Case e.Name
 						Case "ip" : l.Add(New IPRange(MyIPAddress.Parse(e.InnerText)))
 						Case "range" : l.Add(New IPRange(MyIPAddress.Parse(e.GetAttribute("from")), MyIPAddress.Parse(e.GetAttribute("to"))))
 						' A missing masksize reads as 0, and Add then sets State All.
 						Case "subnet" : l.Add(New IPRange(MyIPAddress.Parse(e.GetAttribute("ip")), CByte(JHXML.GetAttrInt(e, "masksize", 0))))
 					End Select
-				End If
-			Next
-			' "none" is tested after "all", so if both attributes are set, None wins.
-			If JHXML.GetAttrBool(elem, "all", False) Then l.State = StateEnum.All
-			If JHXML.GetAttrBool(elem, "none", False) Then l.State = StateEnum.None
-		Catch
-		End Try
+				Catch
+				End Try
+			End If
+		Next
+		' "none" is tested after "all", so if both attributes are set, None wins.
+		If JHXML.GetAttrBool(elem, "all", False) Then l.State = StateEnum.All
+		If JHXML.GetAttrBool(elem, "none", False) Then l.State = StateEnum.None
 		Return l
 	End Function
 End Class

@@ -462,8 +462,10 @@ Friend Class MasterFile
       Select Case rcs.Type
         Case DNSUtil.DNSRecType.NULL
           'ignorieren
+          Continue For
         Case DNSUtil.DNSRecType.OPT
           'ignorieren
+          Continue For
         Case DNSUtil.DNSRecType.SOA
           ' The SOA is always written with owner @, whatever its name.
           toStrm.Write("@" & vbTab)
@@ -486,12 +488,8 @@ Friend Class MasterFile
           ' before.
           If prevRcs Is Nothing OrElse rcs.Name <> prevRcs.Name Then toStrm.Write(rcs.Name.ToMFRecName(zoneName))
           toStrm.Write(vbTab)
-          If rcs.TTL <> defaultTTL Then
-            ' Within a run of the same name and type, only the first record writes its TTL.
-            If prevRcs Is Nothing OrElse rcs.Type <> prevRcs.Type OrElse rcs.Name <> prevRcs.Name Then
-              toStrm.Write(rcs.TTL)
-            End If
-          End If
+          ' The reader gives a record without a TTL the $TTL default, so every other TTL is written.
+          If rcs.TTL <> defaultTTL Then toStrm.Write(rcs.TTL)
           toStrm.Write(vbTab)
           toStrm.Write(DNSUtil.RecTypeName(rcs.Type))
           toStrm.Write(vbTab)

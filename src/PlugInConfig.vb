@@ -122,7 +122,7 @@ Class PlugInConfig
         If JHXML.HasChildElement(elem, "Config") Then
             ' Files up to 5.1 b111 kept the config as XML markup, so InnerXml is read for them.
             ' Later files store it as text.
-            If OptFileVer < New Version(5, 1, 111) Then ' File version 5.1 b111 and before
+            If OptFileVer <= New Version(5, 1, 111) Then ' File version 5.1 b111 and before
                 Data = elem("Config").InnerXml
             Else
                 Data = elem("Config").InnerText
@@ -252,6 +252,7 @@ Class PlugInConfig
         Dim RL1 As AskDNSRules.Rule_RuleList
 
         AskDNSWhen = New AskDNSRules.Rule_RuleList
+        AskDNS = TriState.UseDefault
 
         AskDNSWhen.MatchAll = True
         ' The default "." is the root, which means no domain condition.
@@ -336,8 +337,9 @@ Class PlugInConfig
         End If
 
         AskDNSWhen.Flatten()
-        ' An empty rule list leaves no condition, so the plug-in is always asked.
-        AskDNS = If(AskDNSWhen.SubRules.Count = 0, TriState.True, TriState.UseDefault)
+        ' An empty rule list leaves no condition, so the plug-in is always asked, unless the ACL
+        ' above set Never.
+        If AskDNS <> TriState.False Then AskDNS = If(AskDNSWhen.SubRules.Count = 0, TriState.True, TriState.UseDefault)
     End Sub
 
     Friend Sub LoadConfigFile_RETRO()

@@ -42,20 +42,22 @@ Class RangeList2(Of TValue As IComparable(Of TValue), TLuggage)
         If Not [Sealed] Then Throw New Exception("List is not sealed")
         If _List.Count = 0 Then Return False
         Dim left = 0, right = _List.Count - 1, mid As Integer
-        ' Narrows to the leftmost range whose Last is not below value. Only that one range is then
-        ' tested for containing value.
+        ' Narrows to the rightmost range whose First is not above value. Ranges may overlap, so
+        ' that range and the ones before it are tested for containing value.
         While left < right
-            mid = left + (right - left) \ 2
-            If _List(mid).CompareToValue(value) < 0 Then
-                left = mid + 1
+            mid = left + (right - left + 1) \ 2
+            If _List(mid).CompareToValue(value) > 0 Then
+                right = mid - 1
             Else
-                right = mid
+                left = mid
             End If
         End While
-        If _List(left).CompareToValue(value) = 0 Then
-            luggage = _List(left).Luggage
-            Return True
-        End If
+        For i = left To 0 Step -1
+            If _List(i).CompareToValue(value) = 0 Then
+                luggage = _List(i).Luggage
+                Return True
+            End If
+        Next
         Return False
     End Function
 End Class

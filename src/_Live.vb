@@ -79,11 +79,12 @@ Friend Class NSECTypeBitMaps
                 For bit = 0 To 7
                     Dim represeted As DNSUtil.DNSRecType = _
                         CType((high * 256 + byteInBM * 8 + bit), DNSUtil.DNSRecType)
-                    If posFirstRecType <= posLastRecType AndAlso _
-                       represeted = CType(rrtList(posFirstRecType), DNSUtil.DNSRecType) Then
+                    ' A type listed twice is stepped over as often as it stands in the list.
+                    While posFirstRecType <= posLastRecType AndAlso _
+                       represeted = CType(rrtList(posFirstRecType), DNSUtil.DNSRecType)
                         bm = bm Or (1 << (7 - bit))
                         posFirstRecType += 1
-                    End If
+                    End While
                 Next
                 b.Append(CType(bm, Byte))
             Next

@@ -210,7 +210,7 @@ Friend Class ZoneSettings
 
             If i < 0 Then i = strTmp.Length
 
-            If i > 1 Then
+            If i > 0 Then
                 toStrm.WriteLine("; " & strTmp.Substring(0, i))
             End If
             If i < strTmp.Length Then
