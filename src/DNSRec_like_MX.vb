@@ -61,8 +61,8 @@ Friend Class DNSRec_like_MX
 	Friend Shared Function _FromMF(ByVal name As DomName, ByVal type As DNSUtil.DNSRecType, ByVal ttl As Integer, ByVal MFL As MasterFile.Line, ByVal origin As DomName) As DNSRec_like_MX
 		Dim iPref As Integer = Nothing
 		If Not MFL.TryGetInt(iPref) Then Return Nothing
-		' Preferences below 0 or above 65535 would not fit the 16-bit field, so they are rejected.
-		If iPref < 0 OrElse iPref > UShort.MaxValue Then Return Nothing
+		' Preferences above 65535 would not fit the 16-bit field, so they are rejected.
+		If iPref > UShort.MaxValue Then Return Nothing
 		Dim data_pref As UShort = iPref
 
 		Dim data_dom As DomName = Nothing
