@@ -43,4 +43,28 @@ Public Class OldConfigTests
             """Config"":""cfg"",""AskDNS"":""When"",""AskDNSWhen"":{""Type"":""RuleList"",""Not"":true,""MatchAll"":false,""SubRules"":[{""Type"":""DateTimeIs"",""Period"":""I;08:00:00;18:00:00;1111100;A""}]}}]}",
             Module1.AppPlugInsSettings.Serialize().EncodeJson(True, 0))
     End Sub
+
+    ''' <summary>
+    ''' 5.1 b111 still kept configs as XML; an ACL of none without recursion means never ask; a
+    ''' schedule's dates stay Gregorian whatever the culture's calendar.
+    ''' </summary>
+    <Fact>
+    Public Sub Build111ConfigsNeverAskedPlugInsAndScheduleDatesConvert()
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml("<config Version=""5.1.111""><PlugIns>" &
+            "<PlugIn ID=""11111111-2222-3333-4444-555555555555"" DLL=""b.dll"" TypeName=""B""><ACL none=""true"" /><Config><y b=""2"" /></Config></PlugIn>" &
+            "<PlugIn ID=""66666666-7777-8888-9999-000000000000"" DLL=""SchedulerPlugIn.dll"" TypeName=""SchedulerPlugIn.Scheduler"">" &
+            "<Config>x|cfg|B|A;1111111;I;2024-01-01;2024-12-31</Config></PlugIn></PlugIns></config>")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("th-TH")
+        Try
+            Assert.True(New SDNSMainOptions().LoadFromXML(doc, True))
+            Dim plugIns = Module1.AppPlugInsSettings.PlugIns
+            Assert.Equal("<y b=""2"" />", plugIns(0).Data)
+            Assert.Equal(TriState.False, plugIns(0).AskDNS)
+            Assert.Contains("""Period"":""A;1111111;I;2024-01-01;2024-12-31""", Module1.AppPlugInsSettings.Serialize().EncodeJson(True, 0))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
 End Class

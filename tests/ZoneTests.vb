@@ -112,4 +112,26 @@ Public Class ZoneTests
             Next
         Next
     End Sub
+
+    ''' <summary>
+    ''' Zone file lines the sample lacks: a SIG in generic data, base64 and type lists split or
+    ''' repeated over fields, malformed lines that are skipped, and an ACL header covering all.
+    ''' </summary>
+    <Fact>
+    Public Sub SplitRepeatedAndMalformedZoneFileLinesParse()
+        Dim zoneName = DomName.Parse("example.com")
+        Dim parse = Function(lines As String) MasterFile.Parse("@ 3600 IN SOA ns1 host 1 3600 600 86400 300" & vbLf & lines, zoneName).
+                        Where(Function(r) r.Type <> DNSUtil.DNSRecType.SOA).ToList()
+        ' The 18-byte header, then the signer's name and the signature.
+        Dim sig = "\# 34 0001050200000E1065A4E7C0659BAD401234076578616D706C6503636F6D00AABBCC"
+        Assert.Equal(sig, parse("a SIG " & sig).Single().DataToMF(), ignoreCase:=True)
+        Assert.Equal(parse("b CERT PGP 0 8 AAECAwQFBgcICQ==").Single().GetDataCanonical(), parse("b CERT PGP 0 8 AAECAwQF BgcICQ==").Single().GetDataCanonical())
+        Assert.Equal(parse("c NSEC d A MX AAAA").Single().GetDataCanonical(), parse("c NSEC d A MX A AAAA").Single().GetDataCanonical())
+        ' A one-character hashed name and an HTTPS target with a bad label length are skipped.
+        Assert.Equal(DNSUtil.DNSRecType.A, parse("e NSEC3 1 0 1 AB 0 A" & vbLf & "f HTTPS \# 6 000140000000" & vbLf & "g A 192.0.2.1").Single().Type)
+
+        Dim settings As New ZoneSettings(zoneName)
+        settings.ParseRetroMFHeaders(";$AllowZT 0.0.0.0/0")
+        Assert.True(settings.AllowZT.AllIn)
+    End Sub
 End Class
