@@ -141,14 +141,14 @@ Friend Class DNSRec_RRSIG
     End Function
 
     Friend Overrides Function DataToMF() As String
-        ' Times are written in the 14-character form TryParseSignTime reads back, and the
-        ' algorithm is written as its number.
+        ' Times are written in the 14-character form TryParseSignTime reads back, in the invariant
+        ' culture, and the algorithm is written as its number.
         Return DNSUtil.RecTypeName(Data_TypeCovered) & " " _
             & CByte(Data_Algorithm).ToString() & " " _
             & Data_Labels.ToString() & " " _
             & Data_OriginalTTL.ToString() & " " _
-            & Data_SignExpiration.ToString("yyyyMMddHHmmss") & " " _
-            & Data_SignInception.ToString("yyyyMMddHHmmss") & " " _
+            & Data_SignExpiration.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture) & " " _
+            & Data_SignInception.ToString("yyyyMMddHHmmss", System.Globalization.CultureInfo.InvariantCulture) & " " _
             & Data_KeyTag.ToString() & " " _
             & Data_SignName.ToMFRecData() & " " _
             & Data_Signature.ToBase64()
