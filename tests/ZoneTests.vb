@@ -16,7 +16,7 @@ Public Class ZoneTests
     End Function
 
     ''' <summary>
-    ''' Reads a recorddata blob as modInternalDnsRecordsSerilization writes it. The packer
+    ''' Reads a recorddata blob as modInternalDnsRecordsSerialization writes it. The packer
     ''' compresses owner names and the names in SOA, MINFO, MX and the NS-like types; those are
     ''' expanded here, so Data is the record's uncompressed data.
     ''' </summary>

@@ -1,4 +1,4 @@
-Module modInternalDnsRecordsSerilization
+Module modInternalDnsRecordsSerialization
     ''' <summary>
     ''' Per record: name, type and TTL as VZInt, a 2-byte big-endian rdata length followed by the
     ''' rdata, then the comment length as VZInt and its UTF-8 bytes. Name pointers are offsets into
