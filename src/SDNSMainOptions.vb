@@ -777,8 +777,8 @@ Friend Class SDNSMainOptions
                         zf.ShadowAA = JHXML.GetAttrBool(n, "shadowAA")
                     End If
                     zf.IPList = New JHSortedList(Of MyIPAddress)
-                    For Each prellm As Xml.XmlElement In JHXML.GetChildElementsByName(n, "ip")
-                        zf.IPList.Add(MyIPAddress.Parse(prellm.InnerText))
+                    For Each ipElem As Xml.XmlElement In JHXML.GetChildElementsByName(n, "ip")
+                        zf.IPList.Add(MyIPAddress.Parse(ipElem.InnerText))
                     Next
                     Forwarders.Add(zf.Name, zf)
                     If zf.Extended Then ExtForwarding = True
@@ -819,11 +819,11 @@ Friend Class SDNSMainOptions
                 Else
                     ZTAllowKeys = New Dictionary(Of DomName, TSIGKey)
                     Try
-                        For Each prellm As Xml.XmlElement In JHXML.GetChildElementsByName(p.Item("AllowKeys"), "Key")
+                        For Each keyElem As Xml.XmlElement In JHXML.GetChildElementsByName(p.Item("AllowKeys"), "Key")
                             Dim zk As TSIGKey = New TSIGKey
-                            zk.Name = DomName.Parse(prellm.GetAttribute("Name"), True)
-                            zk.Algorithm = TSIGKey.AlgoFromFile(prellm.GetAttribute("Algorithm"))
-                            s = prellm.GetAttribute("Secret")
+                            zk.Name = DomName.Parse(keyElem.GetAttribute("Name"), True)
+                            zk.Algorithm = TSIGKey.AlgoFromFile(keyElem.GetAttribute("Algorithm"))
+                            s = keyElem.GetAttribute("Secret")
                             If xmlVer < New System.Version(5, 2, 26) Then
                                 zk.SecretBase64 = s
                             Else
@@ -857,16 +857,16 @@ Friend Class SDNSMainOptions
                     Next
                     SlaveVerifyIV = Math.Max(3600, JHXML.GetAttrInt(p, "SlaveVerifyIV", SlaveVerifyIV))
                 Else
-                    For Each prellm As Xml.XmlElement In JHXML.GetChildElementsByName(p.Item("Masters"), "Server")
+                    For Each serverElem As Xml.XmlElement In JHXML.GetChildElementsByName(p.Item("Masters"), "Server")
                         Try
                             Dim m As New MasterServer
-                            m.IPAddr = MyIPAddress.Parse(prellm.GetAttribute("IP"))
-                            If prellm.HasAttribute("KeyName") Then 'Has Key Info
+                            m.IPAddr = MyIPAddress.Parse(serverElem.GetAttribute("IP"))
+                            If serverElem.HasAttribute("KeyName") Then 'Has Key Info
                                 m.Key = New TSIGKey With {
-                                    .Name = DomName.Parse(prellm.GetAttribute("KeyName"), True),
-                                    .Algorithm = TSIGKey.AlgoFromFile(prellm.GetAttribute("KeyAlgorithm"))
+                                    .Name = DomName.Parse(serverElem.GetAttribute("KeyName"), True),
+                                    .Algorithm = TSIGKey.AlgoFromFile(serverElem.GetAttribute("KeyAlgorithm"))
                                 }
-                                s = prellm.GetAttribute("KeySecret")
+                                s = serverElem.GetAttribute("KeySecret")
                                 If xmlVer < New System.Version(5, 2, 26) Then
                                     m.Key.SecretBase64 = s
                                 Else
@@ -906,11 +906,11 @@ Friend Class SDNSMainOptions
             p = dns.Item("NATIPAlias")
             If p IsNot Nothing Then
                 NatAliasEnable = JHXML.GetAttrBool(p, "Enabled", NatAliasEnable)
-                Dim prellm As Xml.XmlElement = p.Item("Aliases")
-                If prellm IsNot Nothing Then
+                Dim aliasesElem As Xml.XmlElement = p.Item("Aliases")
+                If aliasesElem IsNot Nothing Then
                     Me.NATAliases = New SortedList(Of MyIPAddress, MyIPAddress)
-                    For Each pprellm As Xml.XmlElement In JHXML.GetChildElementsByName(prellm, "Alias")
-                        NATAliases.Add(MyIPAddress.Parse(pprellm.GetAttribute("External")), MyIPAddress.Parse(pprellm.GetAttribute("Internal")))
+                    For Each aliasElem As Xml.XmlElement In JHXML.GetChildElementsByName(aliasesElem, "Alias")
+                        NATAliases.Add(MyIPAddress.Parse(aliasElem.GetAttribute("External")), MyIPAddress.Parse(aliasElem.GetAttribute("Internal")))
                     Next
                 End If
                 NatAliasACL = IPACL.FromXML(p.Item("LANIPs")).Items
@@ -952,19 +952,19 @@ Friend Class SDNSMainOptions
                 NXDomXNonWWW = JHXML.GetAttrBool(p, "OnlyWWW", NXDomXNonWWW)
                 NXDomXAA = JHXML.GetAttrBool(p, If(xmlVer < New System.Version(5, 2, 107), "OnlyNonAA", "ExceptAA"), NXDomXAA)
                 NXDomXDnsBL = JHXML.GetAttrBool(p, "ExceptDNSBL", NXDomXDnsBL)
-                Dim prellm As Xml.XmlElement
-                prellm = p.Item("ExceptIPs")
-                If prellm IsNot Nothing Then
-                    NXDomXIPs = IPACL.FromXML(prellm).Items
+                Dim exceptElem As Xml.XmlElement
+                exceptElem = p.Item("ExceptIPs")
+                If exceptElem IsNot Nothing Then
+                    NXDomXIPs = IPACL.FromXML(exceptElem).Items
                 End If
-                prellm = p.Item("ExceptDomains")
-                If prellm IsNot Nothing Then
+                exceptElem = p.Item("ExceptDomains")
+                If exceptElem IsNot Nothing Then
                     Me.NXDomXDoms = New Dictionary(Of DomName, Object)
-                    For Each nmspcl As Object In prellm.ChildNodes
-                        If TypeOf nmspcl Is Xml.XmlElement Then
-                            Dim pprellm As Xml.XmlElement = DirectCast(nmspcl, Xml.XmlElement)
+                    For Each node As Object In exceptElem.ChildNodes
+                        If TypeOf node Is Xml.XmlElement Then
+                            Dim domainElem As Xml.XmlElement = DirectCast(node, Xml.XmlElement)
                             Dim d As DomName
-                            If pprellm.Name.ToLower = "domain" AndAlso DomName.TryParse(pprellm.InnerText, d, True) Then
+                            If domainElem.Name.ToLower = "domain" AndAlso DomName.TryParse(domainElem.InnerText, d, True) Then
                                 NXDomXDoms.Add(d, Nothing)
                             End If
                         End If
@@ -978,17 +978,17 @@ Friend Class SDNSMainOptions
                 p = dns.Item("TSIGUpdates")
             End If
             If p IsNot Nothing Then
-                For Each prellm As Xml.XmlElement In JHXML.GetChildElementsByName(p, "Key")
+                For Each keyElem As Xml.XmlElement In JHXML.GetChildElementsByName(p, "Key")
                     Dim zk As New TSIGKeyUpdate
-                    zk.Name = DomName.Parse(prellm.GetAttribute("Name"))
+                    zk.Name = DomName.Parse(keyElem.GetAttribute("Name"))
 
                     If xmlVer < New System.Version(5, 2, 26) Then
                         zk.Algorithm = TSIGKey.Algo.MD5
-                        s = prellm.GetAttribute("Value")
+                        s = keyElem.GetAttribute("Value")
                     Else
-                        zk.Algorithm = TSIGKey.AlgoFromFile(JHXML.GetAttrStr(prellm, "Algorithm", ""))
+                        zk.Algorithm = TSIGKey.AlgoFromFile(JHXML.GetAttrStr(keyElem, "Algorithm", ""))
                         If zk.Algorithm = TSIGKey.Algo.Unknown Then Continue For
-                        s = prellm.GetAttribute("Secret")
+                        s = keyElem.GetAttribute("Secret")
                     End If
                     If s.StartsWith("#") Then 'version 5.2 beta, base64 value was same as database value
                         zk.SecretBase64 = s.Substring(1)
@@ -996,10 +996,10 @@ Friend Class SDNSMainOptions
                         zk.Secret = DeScramble(s)
                     End If
 
-                    zk.AllowUpdate = JHXML.GetAttrInt(prellm, "AllowUpdate", TSIGKeyUpdate.UpdateType.Any)
+                    zk.AllowUpdate = JHXML.GetAttrInt(keyElem, "AllowUpdate", TSIGKeyUpdate.UpdateType.Any)
                     If zk.AllowUpdate <> TSIGKeyUpdate.UpdateType.Any Then
-                        For Each prellm2 As Xml.XmlElement In JHXML.GetChildElementsByName(prellm, "Domain")
-                            zk.Domains.Add(DomName.Parse(prellm2.InnerText, True))
+                        For Each domainElem As Xml.XmlElement In JHXML.GetChildElementsByName(keyElem, "Domain")
+                            zk.Domains.Add(DomName.Parse(domainElem.InnerText, True))
                         Next
                     End If
 
@@ -1173,8 +1173,8 @@ Friend Class SDNSMainOptions
     Public Function IPListFromXML(elem As Xml.XmlElement) As JHSortedList(Of MyIPAddress)
         Dim res As New JHSortedList(Of MyIPAddress)
         If elem Is Nothing Then Return res
-        For Each prellm As Xml.XmlElement In JHXML.GetChildElementsByName(elem, "ip")
-            res.Add(MyIPAddress.Parse(prellm.InnerText))
+        For Each ipElem As Xml.XmlElement In JHXML.GetChildElementsByName(elem, "ip")
+            res.Add(MyIPAddress.Parse(ipElem.InnerText))
         Next
         IPListFromXML = res
     End Function
