@@ -32,7 +32,7 @@ Friend Class SDNSMainOptions
     Friend ExtForwarding As Boolean
     Friend ShadowForwarding As Boolean
 
-    '''''Response Responseing
+    '''''Response Filtering
     Friend RespFiltEnable As Boolean
     Friend RespFiltRemove As IPRangeList
     Friend RespFiltTrust As IPRangeList
@@ -105,7 +105,7 @@ Friend Class SDNSMainOptions
         Synth = 3
     End Enum
 
-    '''''Lame Requests Responseing
+    '''''Lame Requests Responding
     Friend LameReqAction As LameReqActionEnum
     Friend LameReqSynthA As MyIPv4
     Friend LameReqSynthAAAA As MyIPv6
@@ -127,7 +127,7 @@ Friend Class SDNSMainOptions
         Synth = 3
     End Enum
 
-    ''''NXDomain Responseing
+    ''''NXDomain Responding
     Friend NXDomEnabled As Boolean
     Friend NXDomIPv4 As MyIPv4
     Friend NXDomIPv6 As MyIPv6
@@ -450,7 +450,7 @@ Friend Class SDNSMainOptions
         m.MapStringDefNull(Of Byte())("Remote_Password", RemoteManPW,
                          Function(ba) Convert.ToBase64String(ba),
                          Function(s) If(s.StartsWith("#"),
-                                         ComputeRemoteMainPwHash(s.Substring(1)),
+                                         ComputeRemoteManPwHash(s.Substring(1)),
                                          Convert.FromBase64String(s)))
 
     End Sub
@@ -601,7 +601,7 @@ Friend Class SDNSMainOptions
         RemoteManPW = Nothing
     End Sub
 
-    Friend Shared Function ComputeRemoteMainPwHash(ByVal pwStr As String) As Byte()
+    Friend Shared Function ComputeRemoteManPwHash(ByVal pwStr As String) As Byte()
         Return SHA1CPC.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwStr & "Tordenskjold"))
     End Function
 
@@ -1160,7 +1160,7 @@ Friend Class SDNSMainOptions
             s = p.GetAttribute("Password")
             If Not String.IsNullOrEmpty(s) Then
                 If s(0) = "#"c Then 'Version 5.4 & above (6.0b 2012/02/28 comp.)
-                    RemoteManPW = ComputeRemoteMainPwHash(s.Substring(1))
+                    RemoteManPW = ComputeRemoteManPwHash(s.Substring(1))
                 Else 'Version > 6.0b 2012/02/28 comp.
                     RemoteManPW = Convert.FromBase64String(s)
                 End If
