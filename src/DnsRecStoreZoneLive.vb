@@ -28,10 +28,10 @@ Friend Class NSECTypeBitMaps
             For byteInBM As Integer = 0 To bmLen - 1
                 b = Data(pos)
                 For bit As Integer = 0 To 7
-                    If (b And CInt(1 << (7 - bit))) > 0 Then
+                    If (b And (1 << (7 - bit))) > 0 Then
                         ' Bit 0 is the high-order bit of each octet. Window 1, octet 0, bit 1
                         ' gives 256 + 0 + 1 = 257.
-                        result.Add(CType(CInt(high * 256 + byteInBM * 8 + bit), DNSUtil.DNSRecType))
+                        result.Add(CType(high * 256 + byteInBM * 8 + bit, DNSUtil.DNSRecType))
                     End If
                 Next
                 pos += 1
@@ -66,7 +66,7 @@ Friend Class NSECTypeBitMaps
             Dim high As Integer = CType(rrtList(posFirstRecType), Integer) \ 256
             b.Append(CType(high, Byte))
             While thisPos < rrtList.Count _
-                  AndAlso CType(CType(rrtList(thisPos), Integer) \ 256, Integer) = high
+                  AndAlso CType(rrtList(thisPos), Integer) \ 256 = high
                 thisPos += 1
             End While
             Dim posLastRecType As Integer = thisPos - 1
@@ -77,11 +77,11 @@ Friend Class NSECTypeBitMaps
             For byteInBM = 0 To bmLen - 1
                 Dim bm As Integer = 0
                 For bit = 0 To 7
-                    Dim represeted As DNSUtil.DNSRecType = _
-                        CType((high * 256 + byteInBM * 8 + bit), DNSUtil.DNSRecType)
+                    Dim represented As DNSUtil.DNSRecType = _
+                        CType(high * 256 + byteInBM * 8 + bit, DNSUtil.DNSRecType)
                     ' A type listed twice is stepped over as often as it stands in the list.
                     While posFirstRecType <= posLastRecType AndAlso _
-                       represeted = CType(rrtList(posFirstRecType), DNSUtil.DNSRecType)
+                       represented = rrtList(posFirstRecType)
                         bm = bm Or (1 << (7 - bit))
                         posFirstRecType += 1
                     End While
