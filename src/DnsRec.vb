@@ -289,7 +289,6 @@ Friend Class DNSRec_NSEC
         Dim nextName As DomName = Nothing
         If Not MFL.TryGetDomName(origin, nextName) Then Return Nothing
         Dim typeBitMaps As NSECTypeBitMaps = Nothing
-        Dim types = New List(Of DNSUtil.DNSRecType)()
         ' The type list is read from the rest of the line.
         If Not NSECTypeBitMaps.TryParseMFData(MFL, typeBitMaps) Then Return Nothing
         Return New DNSRec_NSEC(name, ttl, nextName, typeBitMaps, MFL.Comment())
@@ -735,8 +734,7 @@ Friend Class DNSRec_DHCID
     ''' DHCID record. Its data is opaque bytes shown and written as base64.
     ''' </summary>
     Public Sub New(ByVal name As DomName, ByVal ttl As Integer, ByVal data As ByteString, Optional ByVal comments As String = "")
-        ' The type is given by its number, 49.
-        MyBase.New(name, CType(49US, DNSUtil.DNSRecType), ttl, data, comments)
+        MyBase.New(name, DNSUtil.DNSRecType.DHCID, ttl, data, comments)
     End Sub
 
     Friend Overrides Function Clone(newName As DomName, newTTL As Integer, newComments As String) As DNSRecord
