@@ -7,7 +7,7 @@ Friend Class MasterFile
   ''' <summary>
   ''' Characters that matter for joining lines: escape, quote, parentheses and comment start.
   ''' </summary>
-  Private Shared pzf1() As Char = {"\"c, """"c, "("c, ")"c, ";"c}
+  Private Shared LineJoinChars() As Char = {"\"c, """"c, "("c, ")"c, ";"c}
 
   Friend Shared Function Parse(ByVal mfData As String, ByVal zoneName As DomName, Optional ByVal SkipSOA As Boolean = False) As DnsRecStoreZoneWC
     Dim mfStrRdr As New IO.StringReader(mfData)
@@ -165,7 +165,7 @@ Friend Class MasterFile
     Dim openBR As Boolean = False
     Dim i As Integer = 0
     Do
-      i = str.IndexOfAny(pzf1, i)
+      i = str.IndexOfAny(LineJoinChars, i)
       If i >= 0 Then
         Select Case str(i)
           Case "\"c
@@ -210,17 +210,17 @@ Friend Class MasterFile
         If i < str.Length Then Continue Do
       End If
       If Not (openBR Or openQ) Then Exit Do
-      Dim ergStr As String = txtRdr.ReadLine()
+      Dim nextLine As String = txtRdr.ReadLine()
       ' At end of input an unclosed group or quote is returned as it stands.
-      If ergStr Is Nothing Then Exit Do
+      If nextLine Is Nothing Then Exit Do
       ' Scanning resumes at the join point, so text already checked is not scanned again. Inside
       ' quotes the line break stays part of the string; otherwise a space keeps the two lines'
       ' tokens apart.
       i = str.Length
       If openQ Then
-        str &= vbNewLine & ergStr
+        str &= vbNewLine & nextLine
       Else
-        str &= " " & ergStr
+        str &= " " & nextLine
       End If
     Loop
     Return New Line(str)
