@@ -37,7 +37,7 @@ Friend Class DNSZone
     End Sub
 
     ' Load from master file & convert records to the new format.
-    ' DOESN'T load roles and associations -- #2M09 - but only while testAssoc is disabled.
+    ' DOESN'T load roles and associations.
     ' DOESN'T load group config!
     Friend Function Load_RETRO(filePathAndName As String) As Boolean
         ' Read the file.
