@@ -34,7 +34,7 @@ Friend Class DnsRecStoreZoneWC
     Public Function IsEmpty() As Boolean
         ' Counts owner names, not records. The removal methods drop a name once its last
         ' record is gone.
-        Return If(Nodes.Count > 0, False, True)
+        Return Nodes.Count = 0
     End Function
 
     Private Function GetOrCreateNode(nodeName As DomName) As Node
@@ -278,10 +278,10 @@ Friend Class DnsRecStoreZoneWC
         End Function
 
         Public Function HasType(ByVal recType As DNSUtil.DNSRecType) As Boolean
-            Dim RecNode = First
-            Do While RecNode IsNot Nothing
-                If RecNode.Value.Type = recType Then Return True
-                RecNode = RecNode.Next
+            Dim current = First
+            Do While current IsNot Nothing
+                If current.Value.Type = recType Then Return True
+                current = current.Next
             Loop
             Return False
         End Function
@@ -293,28 +293,28 @@ Friend Class DnsRecStoreZoneWC
         ''' </summary>
         Public Function TryGetRRSet(ByVal recType As DNSUtil.DNSRecType, ByRef value As DNSRRSet) As Boolean
             value = Nothing
-            Dim RecNode = First
-            Do While RecNode IsNot Nothing
-                If RecNode.Value.Type = recType Then
+            Dim current = First
+            Do While current IsNot Nothing
+                If current.Value.Type = recType Then
                     If value Is Nothing Then
-                        value = New DNSRRSet(RecNode.Value)
+                        value = New DNSRRSet(current.Value)
                     Else
-                        value.AddRecord(RecNode.Value)
+                        value.AddRecord(current.Value)
                     End If
                 End If
-                RecNode = RecNode.Next
+                current = current.Next
             Loop
             Return value IsNot Nothing
         End Function
 
         Public Function TryGetFirstRec(ByVal recType As DNSUtil.DNSRecType, ByRef value As DNSRecord) As Boolean
-            Dim RecNode = First
-            Do While RecNode IsNot Nothing
-                If RecNode.Value.Type = recType Then
-                    value = RecNode.Value
+            Dim current = First
+            Do While current IsNot Nothing
+                If current.Value.Type = recType Then
+                    value = current.Value
                     Return True
                 End If
-                RecNode = RecNode.Next
+                current = current.Next
             Loop
             Return False
         End Function
@@ -371,17 +371,17 @@ Friend Class DnsRecStoreZoneWC
         ''' <remarks>Add keeps the records of a type together, so each type gives one set.</remarks>
         Public Iterator Function RRSets() As IEnumerable(Of DNSRRSet)
             Dim res As DNSRRSet = Nothing
-            Dim RecNode = First
-            Do While RecNode IsNot Nothing
+            Dim current = First
+            Do While current IsNot Nothing
                 If res Is Nothing Then
-                    res = New DNSRRSet(RecNode.Value)
-                ElseIf RecNode.Value.Type = res.ID.Type Then
-                    res.AddRecord(RecNode.Value)
+                    res = New DNSRRSet(current.Value)
+                ElseIf current.Value.Type = res.ID.Type Then
+                    res.AddRecord(current.Value)
                 Else
                     Yield res
-                    res = New DNSRRSet(RecNode.Value)
+                    res = New DNSRRSet(current.Value)
                 End If
-                RecNode = RecNode.Next
+                current = current.Next
             Loop
             If res IsNot Nothing Then Yield res
         End Function
