@@ -37,7 +37,7 @@ Friend Class DNSRec_Like_SVCB 'Covers types HTTPS (65) and SVCB (64)
         End If
 
         ' In service mode a root target stands for the record's own owner name.
-        Dim res = Data_Priority & " " & DirectCast(If(Data_DomainName.IsRoot(), Name, Data_DomainName), DomName).ToString(IDNAware)
+        Dim res = Data_Priority & " " & If(Data_DomainName.IsRoot(), Name, Data_DomainName).ToString(IDNAware)
         For Each kv In Data_Parameters()
             res &= " " & ParamKeyName(kv.Key) & "=" & ParamValueToString(kv.Key, kv.Value)
         Next

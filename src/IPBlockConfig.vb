@@ -52,11 +52,11 @@ Class IPBlockConfig
         Else
             Dim ab = New JhJson.Object
             ab.Add("Enabled", AutoBlock)
-            ab.Add("MaxReqs", CLng(AutoBlockReqs))
-            ab.Add("WithinSecs", CLng(AutoBlockSecs))
+            ab.Add("MaxReqs", AutoBlockReqs)
+            ab.Add("WithinSecs", AutoBlockSecs)
             ab.Add("Mode", ABModeMap.GetString(AutoBlockMode))
-            ab.Add("FixedTime", CLng(AutoBlockTTL))
-            m.obj.Add("AutoBlock", CType(ab, JhJson.BaseValue))
+            ab.Add("FixedTime", AutoBlockTTL)
+            m.obj.Add("AutoBlock", ab)
         End If
         m.MapArray(Of IPBlockRuleList)("Blocked", Blocked, Function(bl) bl.Serialize, AddressOf IPBlockRuleList.DeSerialize)
         m.MapArray(Of IPBlockRuleList)("Trusted", Trusted, Function(bl) bl.Serialize, AddressOf IPBlockRuleList.DeSerialize)

@@ -49,7 +49,7 @@ Class InboundEndPoint
     S &= "/doh/dns-query"
     Return S
   End Function
-  Public Overrides Function toString() As String
+  Public Overrides Function ToString() As String
     Select Case Me.Type
       Case EpType.DNS : Return "UDP/TCP: " & MyIPToString() & If(Port = 53, "", " port " & Port)
       Case EpType.DoT : Return "DoT: " & Me.HostName.ToString(True) & " (" & MyIPToString() & If(Port = 853, "", " port " & Port) & ")"
@@ -67,7 +67,7 @@ Class InboundEndPoint
       Serialize.Add("behindproxy", BehindProxy)
     Else
       ' "*" marks IPAnyAny, and DeSerialize reads it back that way.
-      Serialize.Add("ip", If(IPAnyAny, "*", IP.toString))
+      Serialize.Add("ip", If(IPAnyAny, "*", IP.ToString))
     End If
     If Me.Type = EpType.DoT OrElse Me.Type = EpType.DoH Then Serialize.Add("hostname", Me.HostName.ToString(False))
     If Me.Type = EpType.DoT Then Serialize.Add("certificate", Me.CertThumb)

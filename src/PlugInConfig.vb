@@ -262,14 +262,14 @@ Class PlugInConfig
             ' PTR queries.
             RL1 = New AskDNSRules.Rule_RuleList
             RL1.MatchAll = False
-            r = AskDNSRules.CreateNew(AskDNSRuleType.qNameIs)
+            r = AskDNSRules.CreateNew(AskDNSRuleType.QNameIs)
             DirectCast(r, AskDNSRules.Rule_DomName).Domain = d
             RL1.SubRules.Add(r)
-            r = AskDNSRules.CreateNew(AskDNSRuleType.qNameIs)
+            r = AskDNSRules.CreateNew(AskDNSRuleType.QNameIs)
             DirectCast(r, AskDNSRules.Rule_DomName).Domain = DomName.Parse("*", True) & d
             RL1.SubRules.Add(r)
             If ClassID.PIType = PlugInType.GetHost Then
-                r = AskDNSRules.CreateNew(AskDNSRuleType.qTypeIs)
+                r = AskDNSRules.CreateNew(AskDNSRuleType.QTypeIs)
                 DirectCast(r, AskDNSRules.Rule_RecType).RecType = DNSUtil.DNSRecType.PTR
                 RL1.SubRules.Add(r)
             End If
@@ -280,14 +280,14 @@ Class PlugInConfig
                 ' None means the plug-in never takes PTR queries. Otherwise a PTR query is taken
                 ' only when its reverse IP is in the list.
                 If .None Then
-                    r = AskDNSRules.CreateNew(AskDNSRuleType.qTypeIs)
+                    r = AskDNSRules.CreateNew(AskDNSRuleType.QTypeIs)
                     DirectCast(r, AskDNSRules.Rule_RecType).RecType = DNSUtil.DNSRecType.PTR
                     r.Negative = True
                     AskDNSWhen.SubRules.Add(r)
                 ElseIf Not .AllIn Then
                     RL1 = New AskDNSRules.Rule_RuleList
                     RL1.MatchAll = False
-                    r = AskDNSRules.CreateNew(AskDNSRuleType.qTypeIs)
+                    r = AskDNSRules.CreateNew(AskDNSRuleType.QTypeIs)
                     DirectCast(r, AskDNSRules.Rule_RecType).RecType = DNSUtil.DNSRecType.PTR
                     r.Negative = True
                     RL1.SubRules.Add(r)
@@ -307,7 +307,7 @@ Class PlugInConfig
             RL1.MatchAll = False
             For i = 0 To vS.Length - 1
                 DNSUtil.TryParseRecType(vS(i), ty)
-                r = AskDNSRules.CreateNew(AskDNSRuleType.qTypeIs)
+                r = AskDNSRules.CreateNew(AskDNSRuleType.QTypeIs)
                 DirectCast(r, AskDNSRules.Rule_RecType).RecType = ty
                 RL1.SubRules.Add(r)
             Next

@@ -44,7 +44,7 @@ Class TSIGKeyUpdate
   Public Overrides Sub JsonMap(m As JhJson.Mapper)
     m.Map("KeyName", Name)
     m.MapString(Of TSIGKey.Algo)("Algorithm", Algorithm, Function(a) TSIGKey.AlgoToFile(a), Function(s) TSIGKey.AlgoFromFile(s))
-    m.Mapstring(Of Byte())("Secret", Secret, Function(v) Convert.ToBase64String(v), Function(s) Convert.FromBase64String(s))
+    m.MapString(Of Byte())("Secret", Secret, Function(v) Convert.ToBase64String(v), Function(s) Convert.FromBase64String(s))
     m.MapEnum(Of UpdateType)("Update", AllowUpdate, UpdateTypeMap)
     m.MapStringArray(Of List(Of DomName))("Domains", Domains, Function(lst) lst.Select(Function(d) d.ToString(False)), Function(arr) arr.Select(Function(a0) DomName.Parse(a0, True)).ToList, Function(lst) False, Function() New List(Of DomName))
   End Sub

@@ -22,7 +22,7 @@ Class ZoneDefaultSettings
   Friend NotifyNS As Boolean = True
   Friend AlsoNotify As New List(Of MyIPAddress)
   Public Overrides Sub JsonMap(m As JhJson.Mapper)
-    m.Mapstring(Of DomName)("SOAEmail", SOAEmail, Function(d) d.ToEmail(False), Function(s) DomName.ParseEmail(s, True))
+    m.MapString(Of DomName)("SOAEmail", SOAEmail, Function(d) d.ToEmail(False), Function(s) DomName.ParseEmail(s, True))
     m.Map("SOARefresh", SOARefresh)
     m.Map("SOARetry", SOARetry)
     m.Map("SOAExpire", SOAExpire)
