@@ -247,7 +247,7 @@ Class PlugInConfig
     ''' <summary>
     ''' Turns pre-5.2 attributes into one AskDNSWhen list whose parts must all match.
     ''' </summary>
-    Private Sub LoadV51Rules(elem2 As Xml.XmlElement)
+    Private Sub LoadV51Rules(elem As Xml.XmlElement)
         Dim r As AskDNSRules.Rule_Base
         Dim RL1 As AskDNSRules.Rule_RuleList
 
@@ -256,7 +256,7 @@ Class PlugInConfig
 
         AskDNSWhen.MatchAll = True
         ' The default "." is the root, which means no domain condition.
-        Dim d As DomName = DomName.Parse(JHXML.GetAttrStr(elem2, "Domain", "."), True)
+        Dim d As DomName = DomName.Parse(JHXML.GetAttrStr(elem, "Domain", "."), True)
         If d <> DomName.Root Then
             ' The query name matches the domain or any name under it. GetHost plug-ins also accept
             ' PTR queries.
@@ -275,8 +275,8 @@ Class PlugInConfig
             End If
             AskDNSWhen.SubRules.Add(RL1)
         End If
-        If JHXML.HasChildElement(elem2, "ReverseIPs") Then
-            With IPACL.FromXML(elem2("ReverseIPs"))
+        If JHXML.HasChildElement(elem, "ReverseIPs") Then
+            With IPACL.FromXML(elem("ReverseIPs"))
                 ' None means the plug-in never takes PTR queries. Otherwise a PTR query is taken
                 ' only when its reverse IP is in the list.
                 If .None Then
@@ -299,9 +299,9 @@ Class PlugInConfig
             End With
         End If
 
-        If elem2.HasAttribute("RRTypes") Then
+        If elem.HasAttribute("RRTypes") Then
             ' Comma-separated record types, any one of which matches.
-            Dim vS() As String = JHXML.GetAttrStr(elem2, "RRTypes", "").Split(","c)
+            Dim vS() As String = JHXML.GetAttrStr(elem, "RRTypes", "").Split(","c)
             Dim ty As DNSUtil.DNSRecType
             RL1 = New AskDNSRules.Rule_RuleList
             RL1.MatchAll = False
@@ -314,8 +314,8 @@ Class PlugInConfig
             AskDNSWhen.SubRules.Add(RL1)
         End If
 
-        If JHXML.HasChildElement(elem2, "ACL") Then
-            With IPACL.FromXML(elem2("ACL"))
+        If JHXML.HasChildElement(elem, "ACL") Then
+            With IPACL.FromXML(elem("ACL"))
                 If Not .AllIn Then
                     RL1 = New AskDNSRules.Rule_RuleList
                     RL1.MatchAll = False
@@ -324,7 +324,7 @@ Class PlugInConfig
                         DirectCast(r, AskDNSRules.Rule_IpInList).IPList = .Items
                         RL1.SubRules.Add(r)
                     End If
-                    If JHXML.GetAttrBool(elem2("ACL"), "Recur", False) Then
+                    If JHXML.GetAttrBool(elem("ACL"), "Recur", False) Then
                         RL1.SubRules.Add(AskDNSRules.CreateNew(AskDNSRuleType.RA))
                     End If
                     If RL1.SubRules.Count > 0 Then

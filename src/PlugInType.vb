@@ -25,7 +25,7 @@ Friend Enum PlugInType As Integer
     ' with the query.
     Ignore = 4
 
-    ' This parameter is use d to clone the first answer
+    ' This parameter is used to clone the first answer
     ' record from another answer and use it as the main
     ' replacement answer.
     CloneAnswer = 5

@@ -1,5 +1,4 @@
 Imports JhJson
-Imports System.Collections.Concurrent
 
 ''' <summary>
 ''' Identifies one plug-in class by type, DLL file and class name.
@@ -68,7 +67,7 @@ Friend Class PlugInsSettings
         ' Files older than 5.2 name plug-in elements "PlugIn", and later files name them
         ' "Instance".
         For Each c In JHXML.GetChildElementsByName(elem, If(fileVer < New Version(5, 2), "PlugIn", "Instance"))
-            Dim tempPI As New upgrade5to9.PlugInConfig
+            Dim tempPI As New PlugInConfig
             tempPI.LoadFromXML(c, fileVer)
             ' Entries are appended, so loading twice duplicates them.
             PlugIns.Add(tempPI)
