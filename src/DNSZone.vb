@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Text.RegularExpressions
-Imports System.Net
 
 ''' <summary>
 ''' DNS zone (SOA domain and the records in it). Zone NEVER contains records for other SOAs, or in subdomains that belong to another SOA. Does not exist as a separate file -- is loaded from the master file into a Zone and registered with a server. Or it is created empty, waiting to receive zonetransfer from primary.
