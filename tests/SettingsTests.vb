@@ -73,7 +73,7 @@ Public Class SettingsTests
     End Sub
 
     ''' <summary>
-    ''' Job 10: the JsonMap code rebuilds each object from the JSON text it wrote, and writes it
+    ''' The JsonMap code rebuilds each object from the JSON text it wrote, and writes it
     ''' again unchanged.
     ''' </summary>
     <Fact>
