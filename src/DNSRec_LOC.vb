@@ -217,13 +217,13 @@ Friend Class DNSRec_LOC : Inherits DNSRec_BinData
 	' Parse one degree for latitude or longit(ude)
 	Private Shared Function TryParseMFDegree(MFL As MasterFile.Line, Latitude As Boolean, ByRef ToVal As Integer) As Boolean
 		Dim part As String = ""
-		Dim NEWE As String = Nothing
+		Dim field As String = Nothing
 		Do
 			' Collects fields until one is a single N, S, E or W letter; running out of fields
 			' fails the parse.
-			If Not MFL.TryGetPart(NEWE) Then Return False
-			part &= NEWE & " "
-		Loop While NEWE.Length <> 1 OrElse "NSEW".IndexOf(NEWE) < 0
+			If Not MFL.TryGetPart(field) Then Return False
+			part &= field & " "
+		Loop While field.Length <> 1 OrElse "NSEW".IndexOf(field) < 0
 		Return TryParseDegree(part, Latitude, ToVal)
 	End Function
 
