@@ -39,9 +39,9 @@ Friend Class DNSRec_SRV
 
 	Protected Overrides Function DataEquals(ByVal other As DNSRecord) As Boolean
 		Dim o As DNSRec_SRV = other
-		If Me.Data_Priority <> o.Data_Priority Then Return 0
-		If Me.Data_Weight <> o.Data_Weight Then Return 0
-		If Me.Data_Port <> o.Data_Port Then Return 0
+		If Me.Data_Priority <> o.Data_Priority Then Return False
+		If Me.Data_Weight <> o.Data_Weight Then Return False
+		If Me.Data_Port <> o.Data_Port Then Return False
 		Return Me.Data_Target = o.Data_Target
 	End Function
 
