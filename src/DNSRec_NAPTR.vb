@@ -78,7 +78,7 @@ Friend Class DNSRec_NAPTR : Inherits DNSRecord
 		' read.
 		If rdr.Remaining < 4 Then Return Nothing	' RDLENGTH < minimum fixed part
 		Dim i16(1) As UInt16
-		Dim [CStr](2) As DNSCharStr
+		Dim charStrs(2) As DNSCharStr
 		Dim cLen As Integer
 		For i As Integer = 0 To 1
 			i16(i) = rdr.ReadUInt16()
@@ -89,11 +89,11 @@ Friend Class DNSRec_NAPTR : Inherits DNSRecord
 			' A length byte claiming more bytes than remain rejects the record rather than reading
 			' past the RDATA.
 			If rdr.Remaining < cLen Then Return Nothing
-			[CStr](i) = DNSCharStr.FromBytes(rdr.ReadBytes(cLen))
+			charStrs(i) = DNSCharStr.FromBytes(rdr.ReadBytes(cLen))
 		Next i
 		Dim replacement As DomName = Nothing
 		If Not rdr.TryReadDomain(replacement, False) Then Return Nothing
-		Return New DNSRec_NAPTR(name, ttl, i16(0), i16(1), [CStr](0), [CStr](1), [CStr](2), replacement, comments)
+		Return New DNSRec_NAPTR(name, ttl, i16(0), i16(1), charStrs(0), charStrs(1), charStrs(2), replacement, comments)
 	End Function
 
 	Friend Overrides Function PackData(packer As IDNSDataPacker) As Boolean
