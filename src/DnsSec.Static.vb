@@ -88,7 +88,7 @@ Partial Friend Class DnsSec
     ''' Text that does not parse throws ArgumentException with no message.
     ''' </summary>
     Friend Shared Function AlgoParse(s As String) As Algo
-        Dim a = CType(Nothing, Algo)
+        Dim a As Algo
         If (AlgoTryParse(s, a) = False) Then
             Throw New ArgumentException()
         End If
