@@ -10,7 +10,7 @@ Module Module1
     Public AppOptions As SDNSMainOptions
     Friend AppZoneGroups As ZoneGroups
     Friend AppPlugInsSettings As PlugInsSettings
-    Friend SHA1CPC As New SHA1Managed
+    Friend SHA1Provider As New SHA1Managed
 
     ''' <summary>
     ''' Every path, error or success, ends at ExitOrError and returns 0.

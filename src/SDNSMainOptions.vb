@@ -602,7 +602,7 @@ Friend Class SDNSMainOptions
     End Sub
 
     Friend Shared Function ComputeRemoteManPwHash(ByVal pwStr As String) As Byte()
-        Return SHA1CPC.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwStr & "Tordenskjold"))
+        Return SHA1Provider.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwStr & "Tordenskjold"))
     End Function
 
     Public Function NATAliasLookup(ip As MyIPAddress) As MyIPAddress
